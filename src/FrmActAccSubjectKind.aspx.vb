@@ -242,7 +242,7 @@ Public Class FrmActAccSubjectKind
             Dim intI As Integer
             If .Rows.Count > 0 Then
                 For intI = 0 To .Rows.Count - 1
-                    If .Rows(intI)("askCodeVer") > 0 And .Rows(intI)("askDepCode") <> Nothing And .Rows(intI)("askPlanCode") <> Nothing And .Rows(intI)("askOulCode") <> Nothing And .Rows(intI)("askAccKind") <> Nothing And .Rows(intI)("askPlanCodePN") <> Nothing And .Rows(intI)("askOulCodePN") <> Nothing Then
+                    If .Rows(intI)("askCodeVer") > 0 Then
                         If .Rows(intI)("askCodeVer") = paraskCodeVer _
                             And .Rows(intI)("askDepCode") = paraskDepCode _
                             And .Rows(intI)("askPlanCode") = paraskPlanCode _
@@ -401,8 +401,8 @@ Public Class FrmActAccSubjectKind
                 End If
                 intAddaskCodeVer = intDefYear
                 strAddaskDepCode = ddl_DepName.SelectedValue
-                strAddaskPlanCode = ddl_PlanName.SelectedValue
-                strAddaskOulCode = ddl_OulName.SelectedValue
+                strAddaskPlanCode = Mid(ddl_PlanName.SelectedValue, InStr(ddl_PlanName.SelectedValue, ":") + 1)
+                strAddaskOulCode = Mid(ddl_OulName.SelectedValue, InStr(ddl_OulName.SelectedValue, ":") + 1)
                 strAddaskAccKind = ddl_AccKindName.SelectedValue
                 ClearGrid1Index()
 
@@ -571,7 +571,7 @@ Public Class FrmActAccSubjectKind
             End If
         Next
         txt_OrderTxt.Value = strOrderByExpr
-        DataGrid1.DataSource = ActAccSubjectKind.GetSelectData(0, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, strOrderByExpr)
+        BindGrid1Data()
 
     End Sub
 
@@ -794,7 +794,7 @@ Public Class FrmActAccSubjectKind
             strWhereTxt = txt_WhereTxt.Value '傳送的where字串
             strOrderTxt = txt_OrderTxt.Value '傳送的order字串
 
-            MoveToCurrentData(intCodeID, Nothing, strWhereTxt, strOrderTxt)
+            MoveToCurrentData(intCodeID, Nothing, parWhereTxt:=strWhereTxt, parOrderTxt:=strOrderTxt)
 
         End If
         txt_SearchSql.Text = "尋找編號"
