@@ -8,7 +8,6 @@ ROOT=$(cd "$(dirname "$0")" && pwd)
 RUN=/tmp/zenrovan-run
 WEB_PORT=8088 FCGI_PORT=9088 PG_PORT=55432 TDS_PORT=1433
 PGBIN=$(ls -d /usr/lib/postgresql/*/bin | sort -V | tail -n 1)
-export MONO_IOMAP=all
 
 build() {
     for p in src/UIZenroVanWeb.vbproj stubs/TdsStandIn.vbproj "$@"; do

@@ -1,7 +1,7 @@
 ' Stand-in for Microsoft SQL Server, which can't be had on this machine. It is not part of the
 ' product: it listens on 127.0.0.1, speaks the part of TDS 7.4 that Mono's System.Data.SqlClient
 ' uses (PRELOGIN without encryption, LOGIN7, SQL batches, RPC sp_executesql, transaction-manager
-' requests, the reset-connection flag) and hands every statement to PostgreSQL through Npgsql, one
+' requests, the reset-connection flag; smallint, int, bigint, numeric, varchar and nvarchar values) and hands every statement to PostgreSQL through Npgsql, one
 ' PostgreSQL connection a TDS connection. On the way it turns the T-SQL forms of the project's SQL
 ' into PostgreSQL: ISNULL, STR, CONVERT(type, x), @names matched without case; string + string is
 ' served by a text + operator that it creates in the database when it starts.
@@ -65,7 +65,6 @@ Module TdsStandIn
                     Case &H1 : Batch(s, msg, w)
                     Case &H3 : Rpc(s, msg, w)
                     Case &HE : TranRequest(s, msg, w)
-                    Case &H6 : Done(w, &HFD, &H20, 0)
                     Case Else : Throw New InvalidDataException("TDS packet type " & type & " is not served")
                 End Select
                 Send(s, CType(w.BaseStream, MemoryStream).ToArray())
@@ -205,25 +204,17 @@ Module TdsStandIn
         Dim p As New NpgsqlParameter()
         Dim type = r.ReadByte()
         Select Case type
-            Case &H26, &H68, &H6D ' INTN, BITN, FLTN
+            Case &H26 ' INTN
                 r.ReadByte()
                 Dim len = r.ReadByte()
                 Dim b = r.ReadBytes(len)
-                If type = &H68 Then
-                    p.NpgsqlDbType = NpgsqlDbType.Boolean
-                    p.Value = If(len = 0, DBNull.Value, CObj(b(0) <> 0))
-                ElseIf type = &H6D Then
-                    p.NpgsqlDbType = NpgsqlDbType.Double
-                    p.Value = If(len = 0, DBNull.Value, If(len = 4, CDbl(BitConverter.ToSingle(b, 0)), BitConverter.ToDouble(b, 0)))
-                Else
-                    Select Case len
-                        Case 8 : p.NpgsqlDbType = NpgsqlDbType.Bigint : p.Value = BitConverter.ToInt64(b, 0)
-                        Case 4 : p.NpgsqlDbType = NpgsqlDbType.Integer : p.Value = BitConverter.ToInt32(b, 0)
-                        Case 2 : p.NpgsqlDbType = NpgsqlDbType.Smallint : p.Value = BitConverter.ToInt16(b, 0)
-                        Case 1 : p.NpgsqlDbType = NpgsqlDbType.Smallint : p.Value = CShort(b(0))
-                        Case Else : p.NpgsqlDbType = NpgsqlDbType.Integer : p.Value = DBNull.Value
-                    End Select
-                End If
+                Select Case len
+                    Case 8 : p.NpgsqlDbType = NpgsqlDbType.Bigint : p.Value = BitConverter.ToInt64(b, 0)
+                    Case 4 : p.NpgsqlDbType = NpgsqlDbType.Integer : p.Value = BitConverter.ToInt32(b, 0)
+                    Case 2 : p.NpgsqlDbType = NpgsqlDbType.Smallint : p.Value = BitConverter.ToInt16(b, 0)
+                    Case 1 : p.NpgsqlDbType = NpgsqlDbType.Smallint : p.Value = CShort(b(0))
+                    Case Else : p.NpgsqlDbType = NpgsqlDbType.Integer : p.Value = DBNull.Value
+                End Select
             Case &H6A, &H6C ' DECIMALN, NUMERICN
                 r.ReadByte() : r.ReadByte()
                 Dim scale = r.ReadByte()
@@ -247,10 +238,6 @@ Module TdsStandIn
                 Else
                     p.Value = If(type >= &HE7, Encoding.Unicode, Big5).GetString(b)
                 End If
-            Case &HA5, &HAD ' varbinary, binary
-                Dim b = If(r.ReadUInt16() = &HFFFF, ReadPlp(r), ReadShortLen(r))
-                p.NpgsqlDbType = NpgsqlDbType.Bytea
-                p.Value = If(b Is Nothing, DBNull.Value, CObj(b))
             Case Else
                 Throw New InvalidDataException("parameter type 0x" & type.ToString("X2") & " is not served")
         End Select
@@ -349,8 +336,6 @@ Module TdsStandIn
                 Case GetType(Short) : w.Write(New Byte() {&H26, 2})
                 Case GetType(Integer) : w.Write(New Byte() {&H26, 4})
                 Case GetType(Long) : w.Write(New Byte() {&H26, 8})
-                Case GetType(Boolean) : w.Write(New Byte() {&H68, 1})
-                Case GetType(Double), GetType(Single) : w.Write(New Byte() {&H6D, 8})
                 Case GetType(Decimal)
                     For Each row In res.Rows
                         If TypeOf row(i) Is Decimal Then scales(i) = Math.Max(scales(i), CByte((Decimal.GetBits(CDec(row(i)))(3) >> 16) And 255))
@@ -372,14 +357,12 @@ Module TdsStandIn
     Private Sub WriteValue(w As BinaryWriter, t As Type, v As Object, scale As Byte)
         Dim isNull = v Is Nothing OrElse TypeOf v Is DBNull
         Select Case t
-            Case GetType(Short), GetType(Integer), GetType(Long), GetType(Boolean), GetType(Double), GetType(Single)
+            Case GetType(Short), GetType(Integer), GetType(Long)
                 If isNull Then w.Write(CByte(0)) : Exit Sub
                 Select Case t
                     Case GetType(Short) : w.Write(CByte(2)) : w.Write(CShort(v))
                     Case GetType(Integer) : w.Write(CByte(4)) : w.Write(CInt(v))
-                    Case GetType(Long) : w.Write(CByte(8)) : w.Write(CLng(v))
-                    Case GetType(Boolean) : w.Write(CByte(1)) : w.Write(CByte(If(CBool(v), 1, 0)))
-                    Case Else : w.Write(CByte(8)) : w.Write(CDbl(v))
+                    Case Else : w.Write(CByte(8)) : w.Write(CLng(v))
                 End Select
             Case GetType(Decimal)
                 If isNull Then w.Write(CByte(0)) : Exit Sub

@@ -70,14 +70,16 @@ Public Class Browser
 
     ' The option values of a list, and the selected one (the first when none is marked).
     Public Function Options(ByVal listName As String) As List(Of String)
-        Dim list = Regex.Match(Html, "<select\b[^>]*name=""" & listName & """[^>]*>(.*?)</select>", RegexOptions.Singleline).Groups(1).Value
-        Return Regex.Matches(list, "<option\b[^>]*>").Cast(Of Match)().Select(Function(o) Attr(o.Value, "value")).ToList()
+        Return Regex.Matches(ListHtml(listName), "<option\b[^>]*>").Cast(Of Match)().Select(Function(o) Attr(o.Value, "value")).ToList()
     End Function
 
     Public Function SelectedValue(ByVal listName As String) As String
-        Dim list = Regex.Match(Html, "<select\b[^>]*name=""" & listName & """[^>]*>(.*?)</select>", RegexOptions.Singleline).Groups(1).Value
-        Dim sel = Regex.Match(list, "<option\b[^>]*selected=""selected""[^>]*>")
+        Dim sel = Regex.Match(ListHtml(listName), "<option\b[^>]*selected=""selected""[^>]*>")
         Return If(sel.Success, Attr(sel.Value, "value"), Options(listName).FirstOrDefault())
+    End Function
+
+    Private Function ListHtml(ByVal listName As String) As String
+        Return Regex.Match(Html, "<select\b[^>]*name=""" & listName & """[^>]*>(.*?)</select>", RegexOptions.Singleline).Groups(1).Value
     End Function
 
     Public Function TextOf(ByVal inputName As String) As String

@@ -3,13 +3,13 @@ Imports MyDBTools
 Imports ToolsFun
 
 Namespace Global.DB.BasicData.DAT
-    '目的: 基本代碼表,各傳回 Code, Name 兩欄。parSelectField 給定時取代查詢欄位,其餘參數保留呼叫端的位置,此處未用
+    '目的: 基本代碼表,各傳回 Code, Name 兩欄。參數保留呼叫端的位置,此處未用(呼叫端都不給值)
     Public Class BasicDataDT
         '會計科目類別
         Public Shared Function GetAccKindDT(Optional ByVal parSelectField As String = Nothing, Optional ByVal parCode As String = Nothing,
                                             Optional ByVal parName As String = Nothing, Optional ByVal parFilter As String = Nothing,
                                             Optional ByVal parOrder As String = Nothing) As DataTable
-            Return MsDbFun.GetDbTable("Select " & If(parSelectField, "accKind As Code, accKindName As Name") & " From codAccKindName Order By 1")
+            Return MsDbFun.GetDbTable("Select accKind As Code, accKindName As Name From codAccKindName Order By 1")
         End Function
 
         '部門
@@ -17,15 +17,15 @@ Namespace Global.DB.BasicData.DAT
                                         Optional ByVal parName As String = Nothing, Optional ByVal parFilter As String = Nothing,
                                         Optional ByVal parLevel As Integer = 0, Optional ByVal parFullNameFlag As Boolean = False,
                                         Optional ByVal parDateStr As String = Nothing, Optional ByVal parOrder As String = Nothing) As DataTable
-            Return MsDbFun.GetDbTable("Select " & If(parSelectField, "dptCode As Code, dptName As Name") & " From codDepartName Order By 1")
+            Return MsDbFun.GetDbTable("Select dptCode As Code, dptName As Name From codDepartName Order By 1")
         End Function
 
         '預算來源(該年度)
         Public Shared Function GetBgtSourceDT(Optional ByVal parSelectField As String = Nothing, Optional ByVal parWorkYear As Integer = 0) As DataTable
             Dim paraCollection As New DBBaseTool.ParameterCollection
             paraCollection.Add(New SqlParameter("@year", SqlDbType.SmallInt) With {.Value = parWorkYear})
-            Return DBSQLTool.GetDBTable(DBSQLTool.CreateSqlCommand("Select " & If(parSelectField, "bgsCode As Code, bgsName As Name") &
-                                                                   " From codBgtSource Where codCodeVer = @year Order By 1", paraCollection))
+            Return DBSQLTool.GetDBTable(DBSQLTool.CreateSqlCommand(
+                "Select bgsCode As Code, bgsName As Name From codBgtSource Where codCodeVer = @year Order By 1", paraCollection))
         End Function
     End Class
 End Namespace

@@ -11,7 +11,7 @@ Namespace Global.ToolsFun
         Public Function atoi(ByVal parStr As String) As Integer
             Dim s As String = Trim(parStr & "")
             Dim n As Integer = 0
-            While n < s.Length AndAlso (Char.IsDigit(s(n)) OrElse (n = 0 AndAlso s(n) = "-"c))
+            While n < s.Length AndAlso Char.IsDigit(s(n))
                 n += 1
             End While
             Dim ret As Integer
@@ -21,22 +21,21 @@ Namespace Global.ToolsFun
     End Module
 
     Public Module MsDbFun
-        '目的: 執行 SQL 傳回第一列第一欄；未給命令時自開連線及交易並 Commit
+        '目的: 執行 SQL 傳回第一列第一欄；未給命令時自開連線及交易並 Commit(parTimeOut 保留呼叫端的位置,呼叫端都給 -1)
         Public Function GetDbVal(ByVal parSql As String, Optional ByVal parSqlCm As SqlCommand = Nothing, Optional ByVal parSqlCn As SqlConnection = Nothing,
                                  Optional ByVal parSqlTrans As SqlTransaction = Nothing, Optional ByVal parTimeOut As Integer = -1) As Object
-            Return Execute(parSql, parSqlCm, parSqlCn, parSqlTrans, parTimeOut, True)
+            Return Execute(parSql, parSqlCm, parSqlCn, parSqlTrans, True)
         End Function
 
         '目的: 執行 SQL 傳回影響筆數；未給命令時自開連線及交易並 Commit
         Public Function GetDbExec(ByVal parSql As String, Optional ByVal parSqlCm As SqlCommand = Nothing, Optional ByVal parSqlCn As SqlConnection = Nothing,
                                   Optional ByVal parSqlTrans As SqlTransaction = Nothing, Optional ByVal parTimeOut As Integer = -1) As Integer
-            Return Execute(parSql, parSqlCm, parSqlCn, parSqlTrans, parTimeOut, False)
+            Return Execute(parSql, parSqlCm, parSqlCn, parSqlTrans, False)
         End Function
 
         Private Function Execute(ByVal parSql As String, ByVal parSqlCm As SqlCommand, ByVal parSqlCn As SqlConnection,
-                                 ByVal parSqlTrans As SqlTransaction, ByVal parTimeOut As Integer, ByVal parScalar As Boolean) As Object
+                                 ByVal parSqlTrans As SqlTransaction, ByVal parScalar As Boolean) As Object
             Dim trans As Boolean = DBSQLTool.CheckConnection(parSqlCm, parSqlTrans, parSqlCn, Nothing, parSql)
-            If parTimeOut >= 0 Then parSqlCm.CommandTimeout = parTimeOut
             Try
                 Execute = If(parScalar, DBSQLTool.GetDBVal(parSqlCm), parSqlCm.ExecuteNonQuery())
                 If trans Then parSqlTrans.Commit()
@@ -110,9 +109,7 @@ Namespace Global.ToolsFun
         Public Sub Show(ByVal parMsg As String)
             Dim page As Page = TryCast(HttpContext.Current.Handler, Page)
             If page Is Nothing Then Exit Sub
-            Dim n As Integer = CInt(HttpContext.Current.Items("WebMsgFun.Count")) + 1
-            HttpContext.Current.Items("WebMsgFun.Count") = n
-            page.ClientScript.RegisterStartupScript(GetType(WebMsgFun), "msg" & n, "alert('" & HttpUtility.JavaScriptStringEncode(parMsg) & "');", True)
+            page.ClientScript.RegisterStartupScript(GetType(WebMsgFun), parMsg, "alert('" & HttpUtility.JavaScriptStringEncode(parMsg) & "');", True)
         End Sub
     End Module
 End Namespace
