@@ -67,6 +67,7 @@ Module HelperTests
         Try
             Dim b = New Browser().Open("FrmUnPassData.aspx")
             AreEqual(403, b.Status, "status")
+            AreEqual("text/html; charset=utf-8", b.Headers("Content-Type"), "a browser reads the refusal as UTF-8")
             Check(b.Html.Contains("無此作業權限") AndAlso Not b.Html.Contains("btn_List"), "refused and runs no further")
         Finally
             Execute("Insert Into sysMenu Values ('FrmUnPassData', '未審核傳票查詢')")

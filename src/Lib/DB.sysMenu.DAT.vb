@@ -22,6 +22,7 @@ Namespace Global.DB.sysMenu.DAT
             If Not granted AndAlso parExitType = AutoExitType.HavRight Then
                 context.Response.Clear()
                 context.Response.StatusCode = 403
+                context.Response.Charset = "utf-8"
                 context.Response.Write("無此作業權限。")
                 context.Response.End()
             End If
