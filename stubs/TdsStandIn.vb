@@ -1,7 +1,8 @@
 ' Stand-in for Microsoft SQL Server, which can't be had on this machine. It is not part of the
 ' product: it listens on 127.0.0.1, speaks the part of TDS 7.4 that Mono's System.Data.SqlClient
 ' uses (PRELOGIN without encryption, LOGIN7, SQL batches, RPC sp_executesql, transaction-manager
-' requests, the reset-connection flag; smallint, int, bigint, numeric, varchar and nvarchar values) and hands every statement to PostgreSQL through Npgsql, one
+' requests, the reset-connection flag; smallint, int, varchar and nvarchar parameters; smallint, int, bigint,
+' numeric, varchar and nvarchar results) and hands every statement to PostgreSQL through Npgsql, one
 ' PostgreSQL connection a TDS connection. On the way it turns the T-SQL forms of the project's SQL
 ' into PostgreSQL: ISNULL, STR, CONVERT(type, x), @names matched without case; string + string is
 ' served by a text + operator that it creates in the database when it starts.
@@ -209,55 +210,20 @@ Module TdsStandIn
                 Dim len = r.ReadByte()
                 Dim b = r.ReadBytes(len)
                 Select Case len
-                    Case 8 : p.NpgsqlDbType = NpgsqlDbType.Bigint : p.Value = BitConverter.ToInt64(b, 0)
                     Case 4 : p.NpgsqlDbType = NpgsqlDbType.Integer : p.Value = BitConverter.ToInt32(b, 0)
                     Case 2 : p.NpgsqlDbType = NpgsqlDbType.Smallint : p.Value = BitConverter.ToInt16(b, 0)
-                    Case 1 : p.NpgsqlDbType = NpgsqlDbType.Smallint : p.Value = CShort(b(0))
-                    Case Else : p.NpgsqlDbType = NpgsqlDbType.Integer : p.Value = DBNull.Value
+                    Case 0 : p.NpgsqlDbType = NpgsqlDbType.Integer : p.Value = DBNull.Value
                 End Select
-            Case &H6A, &H6C ' DECIMALN, NUMERICN
-                r.ReadByte() : r.ReadByte()
-                Dim scale = r.ReadByte()
-                Dim len = r.ReadByte()
-                p.NpgsqlDbType = NpgsqlDbType.Numeric
-                If len = 0 Then
-                    p.Value = DBNull.Value
-                Else
-                    Dim positive = r.ReadByte() = 1
-                    Dim b(15) As Byte
-                    r.ReadBytes(len - 1).CopyTo(b, 0)
-                    p.Value = New Decimal(BitConverter.ToInt32(b, 0), BitConverter.ToInt32(b, 4), BitConverter.ToInt32(b, 8), Not positive, scale)
-                End If
-            Case &HA7, &HAF, &HE7, &HEF ' varchar, char, nvarchar, nchar
-                Dim max = r.ReadUInt16()
+            Case &HA7, &HE7 ' varchar, nvarchar
+                If r.ReadUInt16() = &HFFFF Then Throw New InvalidDataException("(n)varchar(max) parameters are not served")
                 r.ReadBytes(5)
-                Dim b = If(max = &HFFFF, ReadPlp(r), ReadShortLen(r))
+                Dim len = r.ReadUInt16()
                 p.NpgsqlDbType = NpgsqlDbType.Varchar
-                If b Is Nothing Then
-                    p.Value = DBNull.Value
-                Else
-                    p.Value = If(type >= &HE7, Encoding.Unicode, Big5).GetString(b)
-                End If
+                p.Value = If(len = &HFFFF, DBNull.Value, If(type = &HE7, Encoding.Unicode, Big5).GetString(r.ReadBytes(len)))
             Case Else
                 Throw New InvalidDataException("parameter type 0x" & type.ToString("X2") & " is not served")
         End Select
         Return p
-    End Function
-
-    Private Function ReadShortLen(r As BinaryReader) As Byte()
-        Dim len = r.ReadUInt16()
-        Return If(len = &HFFFF, Nothing, r.ReadBytes(len))
-    End Function
-
-    ' Partially length-prefixed value: total length, then chunks until a zero-length one.
-    Private Function ReadPlp(r As BinaryReader) As Byte()
-        If r.ReadUInt64() = &HFFFFFFFFFFFFFFFFUL Then Return Nothing
-        Dim m As New MemoryStream()
-        Do
-            Dim n = r.ReadInt32()
-            If n = 0 Then Return m.ToArray()
-            m.Write(r.ReadBytes(n), 0, n)
-        Loop
     End Function
 
     ' Runs one statement on PostgreSQL and writes its results, or an ERROR token with the server's
