@@ -305,12 +305,16 @@ askCodeVer , askDepCode , askPlanCode
 
             strSQL = GetSelectSql(parAskCodeVer, parAskDepCode, parAskPlanCode, parAskOulCode, parAskAccKind, parAskPlanCodePN, parAskOulCodePN, parSelectTxt, parWhereTxt, parOrderTxt)
             Dim selectcmd As SqlClient.SqlCommand = MyDBTools.DBSQLTool.CreateSqlCommand(strSQL, paraCollection)
+            '呼叫端給的連線及交易一併使用(未給時 GetDBTable 自行開關連線)
+            selectcmd.Connection = parSqlCn
+            selectcmd.Transaction = parTrans
 
             Return MyDBTools.DBSQLTool.GetDBTable(selectcmd)
         Catch ex As Exception
             Throw ex
         Finally
-            MyDBTools.DBSQLTool.CloseCn(parSqlCn)
+            '交易未完成的連線由呼叫端關閉
+            If parTrans Is Nothing Then MyDBTools.DBSQLTool.CloseCn(parSqlCn)
         End Try
     End Function
 

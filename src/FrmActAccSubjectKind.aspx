@@ -5,10 +5,10 @@
     <meta charset="utf-8" />
     <title>會計科目類別設定</title>
     <script type="text/javascript">
-        // 查詢: 條件接在 Where 1=1 之後,所以以 " And " 開頭
+        // 查詢: 條件為「欄位=值」,值由伺服器以參數查詢
         function fnCallSearchDialog() {
-            var cond = prompt("查詢條件(SQL),例: askDepCode='D01'", "");
-            document.getElementById("txt_WhereTxt").value = cond ? " And " + cond : "";
+            var cond = prompt("查詢條件(欄位=值),例: askDepCode=D01", "");
+            document.getElementById("txt_WhereTxt").value = cond ? cond : "";
         }
     </script>
 </head>

@@ -499,6 +499,20 @@ Public Class FrmActAccSubjectKind
                     ) As DataTable
 
         Dim dtblist As DataTable
+        '查詢條件為「欄位=值」,值以參數傳入,不當 SQL 接入；排序只收「欄位 ASC/DESC」
+        Dim strWhere() As String = Split(parWhereTxt & "", "=", 2)
+        If UBound(strWhere) = 1 Then
+            Select Case Trim(strWhere(0))
+                Case "askDepCode" : paraskDepCode = Trim(strWhere(1))
+                Case "askPlanCode" : paraskPlanCode = Trim(strWhere(1))
+                Case "askOulCode" : paraskOulCode = Trim(strWhere(1))
+                Case "askAccKind" : paraskAccKind = Trim(strWhere(1))
+                Case "askPlanCodePN" : paraskPlanCodePN = Trim(strWhere(1))
+                Case "askOulCodePN" : paraskOulCodePN = Trim(strWhere(1))
+            End Select
+        End If
+        parWhereTxt = Nothing
+        If Not System.Text.RegularExpressions.Regex.IsMatch(parOrderTxt & "", "^\w+ (ASC|DESC)$") Then parOrderTxt = Nothing
         dtblist = ActAccSubjectKind.GetSelectData _
             (intDefYear, paraskDepCode, paraskPlanCode, paraskOulCode, paraskAccKind,
              paraskPlanCodePN, paraskOulCodePN,

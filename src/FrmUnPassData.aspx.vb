@@ -289,9 +289,9 @@ Public Class FrmUnPassData
 
         Dim oulfield As String
         Dim SQLstr As String
-        ' This field list has no leading comma, so it replaces the select list: the values are
-        ' bare outlay codes with no version prefix.
-        oulfield = " A.oulOutlayCode as Code,A.oulOutlayCode +' '+'(以前年度)'+  A.oulOutlayName  As Name "
+        ' This field list has no leading comma, so it replaces the select list and names DISTINCT
+        ' itself: the values are bare outlay codes with no version prefix.
+        oulfield = " DISTINCT A.oulOutlayCode as Code,A.oulOutlayCode +' '+'(以前年度)'+  A.oulOutlayName  As Name "
 
         SQLstr = GetLastOulCodeSQL(, , , , , , , , oulfield, , 2)
 
@@ -533,7 +533,7 @@ Public Class FrmUnPassData
         Try
             dt = GetDbTable(Cmd)
         Catch ex As Exception
-
+            Throw ex
         End Try
         Return dt
     End Function

@@ -28,5 +28,12 @@ Module ActAccSubjectKindTests
         AreEqual("52", dt.Rows(1)("askOulCode"), "new outlay")
         ActAccSubjectKind.DeleteData(Year, "D02", "P01", "5101", "1")
         AreEqual(1, ActAccSubjectKind.GetSelectData(Year).Rows.Count, "deleted")
+        Dim cm As SqlClient.SqlCommand = Nothing, cn As SqlClient.SqlConnection = Nothing, tr As SqlClient.SqlTransaction = Nothing
+        MyDBTools.DBSQLTool.CheckConnection(cm, tr, cn)
+        ActAccSubjectKind.InsertData(Year, "D04", "", "", "1", "", "", 0, cm, cn, tr)
+        AreEqual(2, ActAccSubjectKind.GetSelectData(Year, parSqlCm:=cm, parSqlCn:=cn, parTrans:=tr).Rows.Count, "read inside the caller's transaction")
+        tr.Commit()
+        cn.Close()
+        AreEqual(2, ActAccSubjectKind.GetSelectData(Year).Rows.Count, "caller's transaction still commits")
     End Sub
 End Module

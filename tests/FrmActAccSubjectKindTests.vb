@@ -128,7 +128,7 @@ Module FrmActAccSubjectKindTests
 
     Public Sub K9_SearchShowsTheMatchingRowsOfTheYear()
         Reset(Year & ",D01,,,1,1", Year & ",D02,,,1,2", Year - 1 & ",D02,,,1,1")
-        Dim b = Open().Post("btn_Search", fields:={"txt_WhereTxt= And askDepCode='D02'"})
+        Dim b = Open().Post("btn_Search", fields:={"txt_WhereTxt=askDepCode=D02"})
         AreEqual("V|D02|||1", String.Join(",", Rows(b)), "matching rows")
         AreEqual("1", Regex.Match(b.Html, "id=""lbl_RecordCnt"">(\d+)<").Groups(1).Value, "record count")
     End Sub

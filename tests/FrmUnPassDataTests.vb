@@ -34,6 +34,9 @@ Module FrmUnPassDataTests
         Check(Not b.Options("ctl_acvPlanCode").Contains(Year & ":P09"), "stopped plan left out")
         Check(b.Options("ctl_acvPlanCode").Contains(Year - 1 & ":P0101"), "earlier-year plan from the vouchers")
         Check(b.Options("ctl_acvOutlayCode").Contains(Year & ":52") AndAlso b.Options("ctl_acvOutlayCode").Contains("5101"), "outlays of the year and earlier-year outlays")
+        Execute("Insert Into actVisa Values (" & Year & ",'A001','1','1','D01','P0101','5101'," & Year - 1 & ",0)")
+        Dim outlays = New Browser().Open("FrmUnPassData.aspx").Options("ctl_acvOutlayCode")
+        AreEqual(outlays.Distinct().Count(), outlays.Count, "earlier-year outlay of two visas listed once")
         For Each l In {"ctl_AcvAccKind", "ctl_acvBgtDepCode", "ctl_acmWorkUnitNo"}
             Check(b.Options(l)(0) = "" AndAlso b.Options(l).Count > 2, l & " filled")
         Next
@@ -44,6 +47,14 @@ Module FrmUnPassDataTests
         AreEqual("A001,A002", List(), "no filter")
         AreEqual("A002", List("ctl_acvBgtDepCode=D02", "ctl_acmMemo=設備"), "filters")
         AreEqual("", List("ctl_acmWordNum=不存在"), "no match")
+        Dim listing = New Browser().Open("FrmUnPassData.aspx"), export = New Browser().Open("FrmUnPassData.aspx")
+        Execute("Alter Table actVisa Rename To actVisaOff")
+        Try
+            AreEqual(500, listing.Post("btn_List").Status, "database error shown as an error")
+            Check(Not export.Post("btn_Print").Headers("Content-Type").StartsWith("application/vnd.ms-excel"), "no file exported on a database error")
+        Finally
+            Execute("Alter Table actVisaOff Rename To actVisa")
+        End Try
     End Sub
 
     Public Sub PlanOptionsAndMoneyTypes()
