@@ -22,7 +22,7 @@ Public Class FrmActAccSubjectKind
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         '放置使用者程式碼以初始化網頁
-        sysMenuBZ.CheckMenuID(Nothing, -1, CType(2, sysMenuBZ.AutoExitType))
+        sysMenuBZ.CheckMenuID(Nothing, -1, sysMenuBZ.AutoExitType.HavRight)
         intDefYear = Session("Default_Year")
         If IsPostBack = False Then
             btn_Delete.Attributes.Add("onclick", "if(confirm('是否確定刪除本筆資料?')) return confirm('確定要永久刪除本筆資料?'); else return false;")
@@ -77,7 +77,6 @@ Public Class FrmActAccSubjectKind
                     End If
                     GetCurrentData(intDefYear, strDepCode, strPlanCode, strOulCode, strAccKind, "", "")
                 End With
-            Else
             End If
         Else
             If ViewState("strWorkStatus") <> "add" AndAlso ViewState("strWorkStatus") <> "edit" Then
@@ -129,10 +128,6 @@ Public Class FrmActAccSubjectKind
             End If
         End If
 
-        If ViewState("strWorkStatus") <> "add" AndAlso ViewState("strWorkStatus") <> "edit" Then
-            If DataGrid1.Items.Count > 0 Then
-            End If
-        End If
         If ViewState("strWorkStatus") <> "add" AndAlso ViewState("strWorkStatus") <> "edit" Then CheckBtnFun()
 
     End Sub
@@ -159,7 +154,7 @@ Public Class FrmActAccSubjectKind
                                     Nothing,
                                     Nothing,
                                     Nothing,
-                                    "" & 1 & "", ":", False, "" & 2 & "",
+                                    "1", ":", False, 2,
                                     Nothing, Nothing, False, False),
             "不區分", Nothing, False, True)
     End Sub
@@ -207,7 +202,7 @@ Public Class FrmActAccSubjectKind
             Optional ByRef parSqlCn As SqlClient.SqlConnection = Nothing, _
             Optional ByRef parSqlTrans As SqlClient.SqlTransaction = Nothing _
             )
-        Dim objDT As New DataTable
+        Dim objDT As DataTable
         objDT = LoadGrid1Data _
             (paraskCodeVer, paraskDepCode, paraskPlanCode, paraskOulCode, paraskAccKind, paraskPlanCodePN, paraskOulCodePN,
              parSelectTxt:=parSelectTxt, parWhereTxt:=parWhereTxt,
@@ -234,7 +229,7 @@ Public Class FrmActAccSubjectKind
         Optional ByRef parSqlCn As SqlClient.SqlConnection = Nothing, _
         Optional ByRef parSqlTrans As SqlClient.SqlTransaction = Nothing _
         )
-        Dim objDT As New DataTable
+        Dim objDT As DataTable
         objDT = LoadGrid1Data(, , , , Nothing, Nothing, Nothing, _
             parSelectTxt:=parSelectTxt, parWhereTxt:=parWhereTxt, _
             parOrderTxt:=parOrderTxt, parSqlCm:=parSqlCm, parSqlCn:=parSqlCn, parSqlTrans:=parSqlTrans)
@@ -275,7 +270,7 @@ Public Class FrmActAccSubjectKind
         If (parRow("askDepCode") & "") <> "" Then
             WebDDListFun.SetItem(ddl_DepName.Items, (parRow("askDepCode") & ""), Nothing, -1)
         End If
-        'ddl_PlName顯示粒方案顯示
+        'ddl_PlanName 以「年度:計畫」值選取
         ddl_PlanName.SelectedIndex = -1
         If parRow("askPlanCode") & "" <> "" Then
             WebDDListFun.SetItem(ddl_PlanName.Items,
@@ -538,9 +533,6 @@ Public Class FrmActAccSubjectKind
     End Sub
 
     Protected Sub DataGrid1_ItemDataBound(sender As Object, e As DataGridItemEventArgs) Handles DataGrid1.ItemDataBound
-        If e.Item.ItemType = ListItemType.AlternatingItem Or e.Item.ItemType = ListItemType.Item Or e.Item.ItemType = ListItemType.SelectedItem Then
-            Dim label2 As Label
-        End If
     End Sub
 
     Protected Sub DataGrid1_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles DataGrid1.SelectedIndexChanged
@@ -560,7 +552,7 @@ Public Class FrmActAccSubjectKind
         Dim i As Integer
         Dim strOrderByExpr As String
         Dim strOrderChar As String
-        If txt_OrderTxt.Value = " Then  " Then
+        If txt_OrderTxt.Value = "" Then
             strOrderByExpr = e.SortExpression & " ASC"
             strOrderChar = "▲"
         Else
@@ -618,8 +610,7 @@ Public Class FrmActAccSubjectKind
 
 #Region "檢查資料正確性"
     Private Function CheckAllInputData()
-        Dim strRet As String, bolErr As Boolean
-        bolErr = False
+        Dim strRet As String
         If (strRet = "") Then
             strRet = "OK"
         End If
