@@ -47,10 +47,10 @@ Public Class FrmUnPassData
         ' The lists are filled only on the first request; postbacks keep their items and
         ' selections.
         If Not IsPostBack Then
-            ctl_AcvAccKind.SetItems(BasicDataDT.GetAccKindDT(), "......", )
-            ctl_acvBgtSourceCode.SetItems(BasicDataDT.GetBgtSourceDT(, intDefYear), "......", )
-            ctl_acvBgtDepCode.SetItems(BasicDataDT.GetDepDT(), "......", )
-            ctl_acmWorkUnitNo.SetItems(BasicDataDT.GetDepDT(), "......", )
+            ctl_AcvAccKind.SetItems(BasicDataDT.GetAccKindDT(), "......")
+            ctl_acvBgtSourceCode.SetItems(BasicDataDT.GetBgtSourceDT(, intDefYear), "......")
+            ctl_acvBgtDepCode.SetItems(BasicDataDT.GetDepDT(), "......")
+            ctl_acmWorkUnitNo.SetItems(BasicDataDT.GetDepDT(), "......")
             ' Must run before LoadOulData, which branches on the plan list's selected value.
             LoadPlanData()
             LoadOulData()
@@ -62,9 +62,9 @@ Public Class FrmUnPassData
         ' e.g. 113 on the 5th of March gives "2024/3/5".
         Dim dteEnd As String = (intDefYear + 1911) & "/" & Date.Today.Month & "/" & Date.Today.Day
         ctl_acvPlanCode.SetItems(BaseCodeDT.GetDepPlanDT(, intDefYear, , , dteEnd, 1, , , 2), "......")
-        GetProviesPlan()
+        GetPreviousPlan()
     End Sub
-    Private Sub GetProviesPlan()
+    Private Sub GetPreviousPlan()
         Dim dtProv As DataTable
         Dim dt_i As Integer
         Dim SQLstr As String
@@ -250,7 +250,7 @@ Public Class FrmUnPassData
                 End If
 
                 Dim dteEnd As String = (intDefYear + 1911) & "/" & Date.Today.Month & "/" & Date.Today.Day
-                ctl_acvOutlayCode.SetItems(BaseCodeDT.GetDepPlanOutlayDT(" DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ", tempCodeVer, , tempCodeName, , dteEnd, , ":", True, , , ), "......", , , False)
+                ctl_acvOutlayCode.SetItems(BaseCodeDT.GetDepPlanOutlayDT(" DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ", tempCodeVer, , tempCodeName, , dteEnd, , ":", True), "......", , , False)
                 If parOulCode <> Nothing Then
                     ' The lookup key is "version:code" and falls back to the default year when no
                     ' version was selected, e.g. 113 and "5101" give "113:5101".
@@ -274,7 +274,7 @@ Public Class FrmUnPassData
                 Dim dteEnd As String = (intDefYear + 1911) & "/" & Date.Today.Month & "/" & Date.Today.Day
                 ' The "%" lets a plan match its sub-plans by code prefix. For the empty first
                 ' entry it matches every plan.
-                ctl_acvOutlayCode.SetItems(BaseCodeDT.GetDepPlanOutlayDT(" DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ", tempCodeVer, , tempCodeName & "%", , dteEnd, , ":", True, , , ), "......", , , False)
+                ctl_acvOutlayCode.SetItems(BaseCodeDT.GetDepPlanOutlayDT(" DISTINCT  LTRIM(STR(A.codCodeVer))+':'+A.oulOutlayCode as Code, A.oulOutlayCode+ '   '+ A.oulOutlayName as Name ", tempCodeVer, , tempCodeName & "%", , dteEnd, , ":", True), "......", , , False)
                 If parOulCode <> Nothing Then
                     ctl_acvOutlayCode.SelectedIndex = ctl_acvOutlayCode.Items.FindIdx(IIf(tempCodeVer = 0, intDefYear & ":" & parOulCode, tempCodeVer & ":" & parOulCode))
                 End If
@@ -455,7 +455,7 @@ Public Class FrmUnPassData
 
         SqlStr = ReadSqlTxt()
 
-        Dim AcvBgtSoucreCode As String = ""
+        Dim AcvBgtSourceCode As String = ""
         Dim DdlAccKind As String = ""
         Dim AcvBgtDepCode As String = ""
         Dim AcmWorkUnitNo As String = ""
@@ -466,7 +466,7 @@ Public Class FrmUnPassData
         Dim AcmMemo As String = ""
         Dim pDataKind As String = ""
 
-        AcvBgtSoucreCode = ctl_acvBgtSourceCode.SelectedValue
+        AcvBgtSourceCode = ctl_acvBgtSourceCode.SelectedValue
         DdlAccKind = ctl_AcvAccKind.SelectedValue
         AcvBgtDepCode = ctl_acvBgtDepCode.SelectedValue
         AcmWorkUnitNo = ctl_acmWorkUnitNo.SelectedValue
@@ -517,7 +517,7 @@ Public Class FrmUnPassData
         ' The year goes as SmallInt. Empty choices below are sent as NULL rather than as an empty
         ' string.
         Cmd.Parameters.Add("@acmYear", SqlDbType.SmallInt).Value = intDefYear
-        Cmd.Parameters.Add("@acvBgtSourceCode", SqlDbType.VarChar).Value = IIf(AcvBgtSoucreCode = "", DBNull.Value, AcvBgtSoucreCode)
+        Cmd.Parameters.Add("@acvBgtSourceCode", SqlDbType.VarChar).Value = IIf(AcvBgtSourceCode = "", DBNull.Value, AcvBgtSourceCode)
         Cmd.Parameters.Add("@acvAccKind", SqlDbType.VarChar).Value = IIf(DdlAccKind = "", DBNull.Value, DdlAccKind)
         Cmd.Parameters.Add("@acvBgtDepCode", SqlDbType.VarChar).Value = IIf(AcvBgtDepCode = "", DBNull.Value, AcvBgtDepCode)
         Cmd.Parameters.Add("@acmWorkUnitNo", SqlDbType.VarChar).Value = IIf(AcmWorkUnitNo = "", DBNull.Value, AcmWorkUnitNo)
@@ -528,7 +528,7 @@ Public Class FrmUnPassData
         Cmd.Parameters.Add("@acmMemo", SqlDbType.NVarChar).Value = IIf(AcmMemo = "", DBNull.Value, AcmMemo)
         Cmd.Parameters.Add("@DataKind", SqlDbType.NVarChar).Value = IIf(pDataKind = "", DBNull.Value, pDataKind)
 
-        Dim dt As New DataTable
+        Dim dt As DataTable
 
         Try
             dt = GetDbTable(Cmd)
