@@ -1,7 +1,7 @@
 Imports System.Text.RegularExpressions
 Imports ToolsFun
 
-' Jobs K1 to K12 of FrmActAccSubjectKind.aspx, driven over HTTP.
+' The jobs of FrmActAccSubjectKind.aspx, driven over HTTP.
 Module FrmActAccSubjectKindTests
     ' Empties the table and inserts rows given as "year,dep,plan,outlay,kind,order".
     Private Sub Reset(ByVal ParamArray rows As String())
@@ -40,7 +40,7 @@ Module FrmActAccSubjectKindTests
         Return b.Html.Contains("alert('" & msg & "')")
     End Function
 
-    Public Sub K1_OpenListsTheYearAndShowsTheFirstRow()
+    Public Sub OpenListsTheYearAndShowsTheFirstRow()
         Reset(Year & ",D01,P01,5101,1,1", Year & ",D02,,,2,2", Year - 1 & ",D03,P01,5101,1,1")
         Dim b = Open()
         AreEqual("2", Regex.Match(b.Html, "id=""lbl_RecordCnt"">(\d+)<").Groups(1).Value, "record count")
@@ -54,7 +54,7 @@ Module FrmActAccSubjectKindTests
         AreEqual(Year.ToString(), b.TextOf("txt_askCodeVer"), "detail year")
     End Sub
 
-    Public Sub K2_SelectShowsTheRow()
+    Public Sub SelectShowsTheRow()
         Reset(Year & ",D01,P01,5101,1,1", Year & ",D02,P02,52,2,2")
         Dim b = Open().Post(target:=Open().LinkTarget("選取"))
         AreEqual("選取|D01|P01|5101|1,V|D02|P02|52|2", String.Join(",", Rows(b)), "second row marked")
@@ -63,7 +63,7 @@ Module FrmActAccSubjectKindTests
         AreEqual("2", b.TextOf("txt_askOrderNo"), "detail order")
     End Sub
 
-    Public Sub K3_PagesAndRowsAPage()
+    Public Sub PagesAndRowsAPage()
         Reset(Year & ",D01,,,1,1", Year & ",D02,,,1,2", Year & ",D03,,,1,3")
         Dim b = Open().Post(target:="txt_PageQty", fields:={"txt_PageQty=2"})
         AreEqual(2, Rows(b).Count, "two rows a page")
@@ -73,7 +73,7 @@ Module FrmActAccSubjectKindTests
         AreEqual(2, Rows(b).Count, "back to the first page")
     End Sub
 
-    Public Sub K4_SortAscendingThenDescending()
+    Public Sub SortAscendingThenDescending()
         Reset(Year & ",D02,,,1,1", Year & ",D01,,,2,2", Year & ",D03,,,1,3")
         Dim b = Open()
         b.Post(target:=b.LinkTarget("部門"))
@@ -84,7 +84,7 @@ Module FrmActAccSubjectKindTests
         AreEqual("D03,D02,D01", String.Join(",", Rows(b).Select(Function(r) r.Split("|"c)(1))), "descending")
     End Sub
 
-    Public Sub K5_AddSavesAndSelectsTheNewRow()
+    Public Sub AddSavesAndSelectsTheNewRow()
         Reset(Year & ",D01,P01,5101,1,1")
         Dim b = Open().Post("btn_Add")
         Check(Not b.Html.Contains("name=""btn_Save"" value=""存檔"" disabled"), "save enabled")
@@ -97,7 +97,7 @@ Module FrmActAccSubjectKindTests
         Check(Not Alerted(b, "找不到該筆資料。") AndAlso Rows(b).Contains("V||||"), "不區分 row selected")
     End Sub
 
-    Public Sub K6_EditUpdatesTheRowFoundByItsOldKeys()
+    Public Sub EditUpdatesTheRowFoundByItsOldKeys()
         Reset(Year & ",D01,P01,5101,1,1", Year & ",D02,P01,5101,1,2")
         Dim b = Open()
         b.Post(target:=b.LinkTarget("選取")).Post("btn_Edit")
@@ -109,7 +109,7 @@ Module FrmActAccSubjectKindTests
         Check(Alerted(Open().Post("btn_Edit"), "請點選一筆資料。"), "edit with no row")
     End Sub
 
-    Public Sub K7_DeleteRemovesTheSelectedRow()
+    Public Sub DeleteRemovesTheSelectedRow()
         Reset(Year & ",D01,P01,5101,1,1", Year & ",D02,P01,5101,1,2")
         Dim b = Open()
         b.Post(target:=b.LinkTarget("選取")).Post("btn_Delete")
@@ -119,21 +119,21 @@ Module FrmActAccSubjectKindTests
         Check(Alerted(Open().Post("btn_Delete"), "無資料可刪除。"), "delete with no row")
     End Sub
 
-    Public Sub K8_CancelSavesNothing()
+    Public Sub CancelSavesNothing()
         Reset(Year & ",D01,P01,5101,1,1")
         Dim b = Open().Post("btn_Add").Post("btn_Cancel", fields:={"ddl_DepName=D02"})
         AreEqual(1, Count("1=1"), "nothing saved")
         Check(b.Html.Contains("name=""btn_Save"" value=""存檔"" disabled=""disabled""") AndAlso b.Html.Contains("name=""btn_Add"" value=""新增"" id"), "view mode")
     End Sub
 
-    Public Sub K9_SearchShowsTheMatchingRowsOfTheYear()
+    Public Sub SearchShowsTheMatchingRowsOfTheYear()
         Reset(Year & ",D01,,,1,1", Year & ",D02,,,1,2", Year - 1 & ",D02,,,1,1")
         Dim b = Open().Post("btn_Search", fields:={"txt_WhereTxt=askDepCode=D02"})
         AreEqual("V|D02|||1", String.Join(",", Rows(b)), "matching rows")
         AreEqual("1", Regex.Match(b.Html, "id=""lbl_RecordCnt"">(\d+)<").Groups(1).Value, "record count")
     End Sub
 
-    Public Sub K10_FindMovesToTheRowOfTheNumber()
+    Public Sub FindMovesToTheRowOfTheNumber()
         Reset(Year & ",D01,P01,5101,1,1", Year & ",,,,,2")
         Dim b = Open().Post(target:="txt_SearchSql", fields:={"txt_SearchSql=" & Year})
         Check(Rows(b).Contains("V||||") AndAlso Not Alerted(b, "找不到該筆資料。"), "row found")
@@ -142,7 +142,7 @@ Module FrmActAccSubjectKindTests
         Check(Alerted(b, "找不到該筆資料。"), "not found")
     End Sub
 
-    Public Sub K11_CopyLastYearOnlyIntoAnEmptyYear()
+    Public Sub CopyLastYearOnlyIntoAnEmptyYear()
         Reset(Year - 1 & ",D01,P01,5101,1,1", Year - 1 & ",D02,,,2,2")
         Dim b = Open().Post("btn_Copy")
         Check(Alerted(b, "匯入成功。"), "copied")
@@ -153,7 +153,7 @@ Module FrmActAccSubjectKindTests
         AreEqual(1, Count("askCodeVer=" & Year), "nothing copied")
     End Sub
 
-    Public Sub K12_PrintPrintsThePageInTheBrowser()
+    Public Sub PrintPrintsThePageInTheBrowser()
         Reset(Year & ",D01,P01,5101,1,1")
         Dim b = Open()
         Check(Regex.IsMatch(b.Html, "name=""btn_Print""[^>]*onclick=""window.print\(\);"""), "print button")

@@ -1,7 +1,7 @@
 Imports System.Text.RegularExpressions
 Imports ToolsFun
 
-' Jobs U1 to U3 of FrmUnPassData.aspx over HTTP, and the SQL builders of the page.
+' The jobs of FrmUnPassData.aspx over HTTP, and the SQL builders of the page.
 Module FrmUnPassDataTests
     ' A001: this year's outlay, voucher amount; A002: last year's outlay, adjusted amount; A003 is
     ' approved and B001 is of last year: neither is ever listed.
@@ -26,7 +26,7 @@ Module FrmUnPassDataTests
         Return Listed(New Browser().Open("FrmUnPassData.aspx").Post("btn_List", fields:=fields))
     End Function
 
-    Public Sub U1_OpenFillsTheLists()
+    Public Sub OpenFillsTheLists()
         Vouchers()
         Dim b = New Browser().Open("FrmUnPassData.aspx")
         AreEqual(Year & ":P01,1,2", String.Join(",", {b.Options("ctl_acvPlanCode")(3), b.Options("ctl_acvBgtSourceCode")(1), b.Options("ctl_acvBgtSourceCode")(2)}), "plans and sources of the year")
@@ -42,7 +42,7 @@ Module FrmUnPassDataTests
         Next
     End Sub
 
-    Public Sub U2_ListShowsTheUnapprovedVouchersThatMatch()
+    Public Sub ListShowsTheUnapprovedVouchersThatMatch()
         Vouchers()
         AreEqual("A001,A002", List(), "no filter")
         AreEqual("A002", List("ctl_acvBgtDepCode=D02", "ctl_acmMemo=設備"), "filters")
@@ -66,7 +66,7 @@ Module FrmUnPassDataTests
         AreEqual("A001", List("ddlMoneyType=1"), "voucher amount")
     End Sub
 
-    Public Sub U3_ExportSendsTheSameRowsAsExcel()
+    Public Sub ExportSendsTheSameRowsAsExcel()
         Vouchers()
         Dim b = New Browser().Open("FrmUnPassData.aspx").Post("btn_Print", fields:={"ddlMoneyType=1"})
         Check(b.Headers("Content-Type").StartsWith("application/vnd.ms-excel"), "content type")
